@@ -123,9 +123,9 @@ Public Class YahooFinanceOptionsDataProvider
 
     Friend Shared Function GetDouble(value As String) As Object
         Dim result As Double = 0.0
-        If Double.TryParse(value, NumberStyles.Float, CultureInfo.InvariantCulture, result) Then Return result
-
         If String.Equals(value, "N/A", StringComparison.Ordinal) OrElse String.Equals(value, "NaN", StringComparison.Ordinal) Then Return Nothing
+
+        If Double.TryParse(value, NumberStyles.Float, CultureInfo.InvariantCulture, result) Then Return result
 
         ' Unparseable text other than N/A is returned as the string itself rather than a
         ' number.
@@ -137,9 +137,9 @@ Public Class YahooFinanceOptionsDataProvider
         If String.IsNullOrEmpty(value) Then Return Nothing
 
         ' A "+9.16%" cell gives 0.0916.
-        If Double.TryParse(value.Replace("%", ""), NumberStyles.Float, CultureInfo.InvariantCulture, result) Then Return result / 100.0
-
         If String.Equals(value, "N/A", StringComparison.Ordinal) OrElse String.Equals(value, "NaN", StringComparison.Ordinal) Then Return Nothing
+
+        If Double.TryParse(value.Replace("%", ""), NumberStyles.Float, CultureInfo.InvariantCulture, result) Then Return result / 100.0
 
         Return value
     End Function
@@ -544,7 +544,7 @@ Public Class YahooFinanceOptionsDataProvider
 
         Do While index >= 0
             If index > previousIndex + 1 AndAlso values.Count > 0 Then
-                values(values.Count - 1) = values(values.Count - 1) & Trim(s.Substring(previousIndex + 1, index - previousIndex - 1))
+                values(values.Count - 1) = values(values.Count - 1) & s.Substring(previousIndex + 1, index - previousIndex - 1).Trim()
             End If
             Dim tempString As String = s.Substring(index, 3)
             If tempString = "<td" Then
@@ -683,7 +683,7 @@ Public Class YahooFinanceOptionsDataProvider
             ExpDatesLoaded = True
         Else
             If Not String.IsNullOrEmpty(DataCacheDirectory) AndAlso Directory.Exists(DataCacheDirectory) Then
-                fileName = Path.Combine(DataCacheDirectory, "Galtario\RealTimeToExcel\DataCache\expdates.txt")
+                fileName = Path.Combine(DataCacheDirectory, "expdates.txt")
             Else
                 fileName = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Galtario\RealTimeToExcel\DataCache\expdates.txt")
             End If
