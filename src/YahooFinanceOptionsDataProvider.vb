@@ -354,7 +354,7 @@ Public Class YahooFinanceOptionsDataProvider
         ' then take the text through the next </option>.
         index = text.Substring(0, index).LastIndexOf("<"c)
 
-        Dim optionContents As String = text.Substring(index, CInt(text.IndexOf("</option>", index, StringComparison.Ordinal) - index + "</option>".Length))
+        Dim optionContents As String = text.Substring(index, text.IndexOf("</option>", index, StringComparison.Ordinal) - index + "</option>".Length)
 
         GetValues(optionContents, values)
 
@@ -374,7 +374,7 @@ Public Class YahooFinanceOptionsDataProvider
         ' The neighbour window runs from the previous option element through the next one, so
         ' at most one strike on each side is seen.
         Dim optionStart As Integer = text.Substring(0, index).LastIndexOf("<option ", StringComparison.Ordinal)
-        Dim optionEnd As Integer = text.IndexOf("</option>", CInt(index + optionContents.Length + 1), StringComparison.Ordinal) + "</option>".Length
+        Dim optionEnd As Integer = text.IndexOf("</option>", index + optionContents.Length + 1, StringComparison.Ordinal) + "</option>".Length
 
         If optionStart < 0 Then optionStart = index
         ' When no later </option> exists, IndexOf returns -1 and optionEnd becomes -1 + 9 = 8.
@@ -390,7 +390,7 @@ Public Class YahooFinanceOptionsDataProvider
 
         index = text.Substring(0, index).LastIndexOf("<tr", StringComparison.Ordinal)
 
-        Dim optionContents As String = text.Substring(index, CInt(text.IndexOf("</tr>", index, StringComparison.Ordinal) - index + 5))
+        Dim optionContents As String = text.Substring(index, text.IndexOf("</tr>", index, StringComparison.Ordinal) - index + "</tr>".Length)
 
         Dim optionData As New List(Of String)
         ExtractHtmlRowValues(optionContents, optionData)
@@ -410,7 +410,7 @@ Public Class YahooFinanceOptionsDataProvider
 
         ' The neighbour window runs from the previous row through the next one.
         Dim optionStart As Integer = text.Substring(0, index).LastIndexOf("<tr", StringComparison.Ordinal)
-        Dim optionEnd As Integer = text.IndexOf("</tr>", CInt(index + optionContents.Length + 1), StringComparison.Ordinal) + "</tr>".Length
+        Dim optionEnd As Integer = text.IndexOf("</tr>", index + optionContents.Length + 1, StringComparison.Ordinal) + "</tr>".Length
 
         If optionStart < 0 Then optionStart = index
         ' When no later </tr> exists, optionEnd becomes -1 + 5 = 4, so the window ends at this
@@ -546,12 +546,10 @@ Public Class YahooFinanceOptionsDataProvider
             If index > previousIndex + 1 AndAlso values.Count > 0 Then
                 values(values.Count - 1) = values(values.Count - 1) & s.Substring(previousIndex + 1, index - previousIndex - 1).Trim()
             End If
-            Dim tempString As String = s.Substring(index, 3)
-            If tempString = "<td" Then
+            If s.Substring(index, 3) = "<td" Then
                 values.Add(String.Empty)
             End If
-            tempString = s.Substring(index, 4)
-            If tempString = "</tr" Then
+            If s.Substring(index, 4) = "</tr" Then
                 Exit Do
             End If
             previousIndex = s.IndexOf(">"c, index + 1)
@@ -725,7 +723,7 @@ Public Class YahooFinanceOptionsDataProvider
                     expirationDates(exp.ToString("yyMMdd", CultureInfo.InvariantCulture)) = w.Substring(0, w.IndexOf(""""c))
                 End If
             End If
-            index = text.IndexOf("<option", CInt(index + element.Length), StringComparison.Ordinal)
+            index = text.IndexOf("<option", index + element.Length, StringComparison.Ordinal)
         Loop
     End Sub
 End Class
