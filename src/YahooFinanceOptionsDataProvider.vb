@@ -280,10 +280,10 @@ Public Class YahooFinanceOptionsDataProvider
                 SaveExpirationDates(text, fileName)
             End If
 
-            Dim optionCode2 As String = GetYahooOptionCode(symb, exp, strike, optionType)
+            Dim yahooOptionCode As String = GetYahooOptionCode(symb, exp, strike, optionType)
 
             values("OptionSymbol") = symb
-            values("OptionCode") = optionCode2
+            values("OptionCode") = yahooOptionCode
             ' Symbol is the stock symbol with a trailing 7 or 1 removed.
             values("Symbol") = If(symb.EndsWith("7", System.StringComparison.Ordinal) Or symb.EndsWith("1", System.StringComparison.Ordinal), symb.Substring(0, symb.Length - 1), symb)
             values("Exp") = exp
@@ -291,12 +291,12 @@ Public Class YahooFinanceOptionsDataProvider
             values("Strike") = strike
             values("Type") = optionType
 
-            Dim index As Integer = text.IndexOf(optionCode2, StringComparison.Ordinal)
+            Dim index As Integer = text.IndexOf(yahooOptionCode, StringComparison.Ordinal)
             If index < 0 Then
 
                 ' The exact code is absent, so only nearby strikes can be reported, and
                 ' finding them marks the result as static values.
-                FindNeighborStrikes(text, If(isHTML, ">", " symbol="""), optionCode2, values)
+                FindNeighborStrikes(text, If(isHTML, ">", " symbol="""), yahooOptionCode, values)
 
                 If values.ContainsKey("Strike-0") OrElse values.ContainsKey("Strike+0") Then
                     values("rtd_StaticValues") = 1
@@ -316,9 +316,9 @@ Public Class YahooFinanceOptionsDataProvider
             End If
 
             If isHTML Then
-                GetHTMLData(text, index, optionCode2, values)
+                GetHTMLData(text, index, yahooOptionCode, values)
             Else
-                GetXMLData(text, index, optionCode2, values)
+                GetXMLData(text, index, yahooOptionCode, values)
             End If
 
             ' Mark is the mid price; bid 0.36 and ask 0.43 give 0.395. It is set only when
@@ -434,40 +434,40 @@ Public Class YahooFinanceOptionsDataProvider
         Dim optionCodeLength As Integer = exactEntry.Length
 
         Dim index As Integer = text.IndexOf(baseEntry, StringComparison.Ordinal)
-        Dim index2 As Integer = -1
-        Dim index3 As Integer = -1
-        Dim index4 As Integer = -1
+        Dim lowerIndex As Integer = -1
+        Dim exactIndex As Integer = -1
+        Dim higherIndex As Integer = -1
         Do While index >= 0
             Dim entry As String = text.Substring(index, optionCodeLength)
 
             ' The strike part is eight zero-padded digits, so plain string order matches
-            ' numeric order: "AAPL121020C00620000" sorts before "AAPL121020C00622500". index2
-            ' ends as the last lower entry, and the first higher entry ends the scan.
+            ' numeric order: "AAPL121020C00620000" sorts before "AAPL121020C00622500".
+            ' lowerIndex ends as the last lower entry, and the first higher entry ends the scan.
             If entry < exactEntry Then
-                index2 = index
+                lowerIndex = index
             ElseIf entry > exactEntry Then
-                index4 = index
+                higherIndex = index
                 Exit Do
             Else
-                index3 = index
+                exactIndex = index
             End If
             index = text.IndexOf(baseEntry, index + 1, StringComparison.Ordinal)
         Loop
 
-        If index2 >= 0 Then
-            values("Strike-1") = GetOptionStrike(text.Substring(index2 + baseEntry.Length, optionCode.Length - optionCodeBase.Length))
+        If lowerIndex >= 0 Then
+            values("Strike-1") = GetOptionStrike(text.Substring(lowerIndex + baseEntry.Length, optionCode.Length - optionCodeBase.Length))
             values("Strike-0") = values("Strike-1")
         End If
 
-        If index4 >= 0 Then
-            values("Strike+1") = GetOptionStrike(text.Substring(index4 + baseEntry.Length, optionCode.Length - optionCodeBase.Length))
+        If higherIndex >= 0 Then
+            values("Strike+1") = GetOptionStrike(text.Substring(higherIndex + baseEntry.Length, optionCode.Length - optionCodeBase.Length))
             values("Strike+0") = values("Strike+1")
         End If
 
         ' An exact match overrides both Strike-0 and Strike+0 with the requested strike.
         ' Strike-1 and Strike+1 stay the strict neighbours.
-        If index3 >= 0 Then
-            values("Strike-0") = GetOptionStrike(text.Substring(index3 + baseEntry.Length, optionCode.Length - optionCodeBase.Length))
+        If exactIndex >= 0 Then
+            values("Strike-0") = GetOptionStrike(text.Substring(exactIndex + baseEntry.Length, optionCode.Length - optionCodeBase.Length))
             values("Strike+0") = values("Strike-0")
         End If
 
@@ -710,17 +710,17 @@ Public Class YahooFinanceOptionsDataProvider
     Friend Shared Sub GetExpirationDates(text As String, expirationDates As IDictionary(Of String, String))
         Dim index As Integer = text.IndexOf("<option", StringComparison.Ordinal)
         Do While index > 0
-            Dim end1 As Integer = text.IndexOf("</option>", index, StringComparison.Ordinal)
-            Dim element As String = text.Substring(index, end1 - index + "</option>".Length)
+            Dim closeIndex As Integer = text.IndexOf("</option>", index, StringComparison.Ordinal)
+            Dim element As String = text.Substring(index, closeIndex - index + "</option>".Length)
             Dim index1 As Integer = text.IndexOf(">"c, index + 1)
             Dim exp As Date
             ' Only options with a "/q/op?s=" link whose text parses as a date are kept, stored
             ' as yyMMdd mapped to the option's value attribute.
-            If element.IndexOf("""/q/op?s=") > 0 AndAlso index1 > 0 AndAlso Date.TryParse(text.Substring(index1 + 1, end1 - index1 - 1), exp) Then
+            If element.IndexOf("""/q/op?s=") > 0 AndAlso index1 > 0 AndAlso Date.TryParse(text.Substring(index1 + 1, closeIndex - index1 - 1), exp) Then
                 index1 = element.IndexOf("value=""", StringComparison.Ordinal)
                 If index1 > 0 Then
-                    Dim w As String = element.Substring(index1 + "value=""".Length)
-                    expirationDates(exp.ToString("yyMMdd", CultureInfo.InvariantCulture)) = w.Substring(0, w.IndexOf(""""c))
+                    Dim valueText As String = element.Substring(index1 + "value=""".Length)
+                    expirationDates(exp.ToString("yyMMdd", CultureInfo.InvariantCulture)) = valueText.Substring(0, valueText.IndexOf(""""c))
                 End If
             End If
             index = text.IndexOf("<option", index + element.Length, StringComparison.Ordinal)
